@@ -1,0 +1,52 @@
+-- Tables of the Facturak database for an empty database; the archive ("Guardata") database
+-- takes the same script. MAESTRA maps each logical book key to its physical tables. One batch,
+-- no GO separators: it runs through SqlHelper.ExecuteNonQuery.
+CREATE TABLE MAESTRA (BOOK NVARCHAR(50) PRIMARY KEY, TABLA_ENC NVARCHAR(128), TABLA_DET NVARCHAR(128))
+CREATE TABLE dbconf_bloq (des_bloq NVARCHAR(50), fol_act INT, estatus NVARCHAR(1))
+CREATE TABLE FK_Maestra (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, UUID NVARCHAR(50), Cancelado BIT)
+CREATE TABLE FK_ComprobanteENC (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, IDGMAESTRA INT)
+CREATE TABLE FK_ComprobanteDET (IDDET INT IDENTITY(1,1) PRIMARY KEY, NUM_DOC INT, CLAVEGUIDDET NVARCHAR(50))
+CREATE TABLE FK_ImpuestoProducto (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, IDDETALLE INT, CLAVEGUIDDET NVARCHAR(50))
+CREATE TABLE FK_Traslados (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, IDCOMPROBANTE INT)
+CREATE TABLE FK_Retenciones (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, IDCOMPROBANTE INT)
+CREATE TABLE FK_PagosPago (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, OPERACIONID INT)
+CREATE TABLE FK_PagosDoctoRelacionado (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, OPERACIONID INT)
+CREATE TABLE FK_PagosImpuestos (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, OPERACIONID INT)
+CREATE TABLE FK_PagosTraslado (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, OPERACIONID INT)
+CREATE TABLE FK_PagosRetencion (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, OPERACIONID INT)
+CREATE TABLE FK_PagosTotales (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, OperacionId INT)
+CREATE TABLE FK_Recibos (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, COMPROBANTEID INT)
+CREATE TABLE FK_ComercioExterior (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, OPERACIONID INT)
+CREATE TABLE FK_ComercioExteriorMercancia (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, OPERACIONID INT)
+CREATE TABLE FK_MercanciaDescripcionEspecifica (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, OPERACIONID INT)
+CREATE TABLE FK_AddendaNumOrden (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, UUID NVARCHAR(50))
+CREATE TABLE FK_EstadoDeCuentaCombustible (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, UUID NVARCHAR(50))
+CREATE TABLE FK_ValesDeDespensa (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, UUID NVARCHAR(50))
+CREATE TABLE FK_ValesDeDespensaDET (IDDET INT IDENTITY(1,1) PRIMARY KEY, NUM_DOC INT)
+CREATE TABLE FK_CuentaTerceros (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, MAESTRAID INT)
+CREATE TABLE FK_TipoRelacionCFDI (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, IdOperacion INT, UUIDMaestra NVARCHAR(50))
+CREATE TABLE FK_UUIDRelacionadoCFDI (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, IdOperacion INT, UUIDMaestra NVARCHAR(50))
+CREATE TABLE FK_ReceivedCFD (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, UUID NVARCHAR(50), IsCancelledSAT BIT, IsCancelledInGuardata BIT)
+INSERT INTO MAESTRA (BOOK, TABLA_ENC, TABLA_DET) VALUES
+('gMaestra', 'FK_Maestra', NULL),
+('gComprobanteENC', 'FK_ComprobanteENC', 'FK_ComprobanteDET'),
+('gImpuestoProducto', 'FK_ImpuestoProducto', NULL),
+('gTraslados', 'FK_Traslados', NULL),
+('gRetenciones', 'FK_Retenciones', NULL),
+('ComplementosPagosPago', 'FK_PagosPago', NULL),
+('ComplementosPagosDoctoRelacionado', 'FK_PagosDoctoRelacionado', NULL),
+('ComplementosPagosImpuestos', 'FK_PagosImpuestos', NULL),
+('ComplementosPagosTraslado', 'FK_PagosTraslado', NULL),
+('ComplementosPagosRetencion', 'FK_PagosRetencion', NULL),
+('ComplementosPagosTotales', 'FK_PagosTotales', NULL),
+('gRecibos', 'FK_Recibos', NULL),
+('gComercioExterior', 'FK_ComercioExterior', NULL),
+('gComercioExteriorMercancia', 'FK_ComercioExteriorMercancia', NULL),
+('gMercanciaDescripcionEspecifica', 'FK_MercanciaDescripcionEspecifica', NULL),
+('AddendaNumOrden', 'FK_AddendaNumOrden', NULL),
+('EstadoDeCuentaCombustible', 'FK_EstadoDeCuentaCombustible', NULL),
+('ValesDeDespensa', 'FK_ValesDeDespensa', 'FK_ValesDeDespensaDET'),
+('ACuentaTerceros', 'FK_CuentaTerceros', NULL),
+('TipoRelacionCFDI', 'FK_TipoRelacionCFDI', NULL),
+('UUIDRelacionadoCFDI', 'FK_UUIDRelacionadoCFDI', NULL),
+('eFact_ReceivedCFD', 'FK_ReceivedCFD', NULL)
