@@ -27,26 +27,25 @@ CREATE TABLE FK_CuentaTerceros (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, MAESTRAID
 CREATE TABLE FK_TipoRelacionCFDI (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, IdOperacion INT, UUIDMaestra NVARCHAR(50))
 CREATE TABLE FK_UUIDRelacionadoCFDI (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, IdOperacion INT, UUIDMaestra NVARCHAR(50))
 CREATE TABLE FK_ReceivedCFD (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, UUID NVARCHAR(50), IsCancelledSAT BIT, IsCancelledInGuardata BIT)
-INSERT INTO MAESTRA (BOOK, TABLA_ENC, TABLA_DET) VALUES
-('gMaestra', 'FK_Maestra', NULL),
-('gComprobanteENC', 'FK_ComprobanteENC', 'FK_ComprobanteDET'),
-('gImpuestoProducto', 'FK_ImpuestoProducto', NULL),
-('gTraslados', 'FK_Traslados', NULL),
-('gRetenciones', 'FK_Retenciones', NULL),
-('ComplementosPagosPago', 'FK_PagosPago', NULL),
-('ComplementosPagosDoctoRelacionado', 'FK_PagosDoctoRelacionado', NULL),
-('ComplementosPagosImpuestos', 'FK_PagosImpuestos', NULL),
-('ComplementosPagosTraslado', 'FK_PagosTraslado', NULL),
-('ComplementosPagosRetencion', 'FK_PagosRetencion', NULL),
-('ComplementosPagosTotales', 'FK_PagosTotales', NULL),
-('gRecibos', 'FK_Recibos', NULL),
-('gComercioExterior', 'FK_ComercioExterior', NULL),
-('gComercioExteriorMercancia', 'FK_ComercioExteriorMercancia', NULL),
-('gMercanciaDescripcionEspecifica', 'FK_MercanciaDescripcionEspecifica', NULL),
-('AddendaNumOrden', 'FK_AddendaNumOrden', NULL),
-('EstadoDeCuentaCombustible', 'FK_EstadoDeCuentaCombustible', NULL),
-('ValesDeDespensa', 'FK_ValesDeDespensa', 'FK_ValesDeDespensaDET'),
-('ACuentaTerceros', 'FK_CuentaTerceros', NULL),
-('TipoRelacionCFDI', 'FK_TipoRelacionCFDI', NULL),
-('UUIDRelacionadoCFDI', 'FK_UUIDRelacionadoCFDI', NULL),
-('eFact_ReceivedCFD', 'FK_ReceivedCFD', NULL)
+INSERT INTO MAESTRA (BOOK, TABLA_ENC) VALUES
+('gMaestra', 'FK_Maestra'),
+('gImpuestoProducto', 'FK_ImpuestoProducto'),
+('gTraslados', 'FK_Traslados'),
+('gRetenciones', 'FK_Retenciones'),
+('ComplementosPagosPago', 'FK_PagosPago'),
+('ComplementosPagosDoctoRelacionado', 'FK_PagosDoctoRelacionado'),
+('ComplementosPagosImpuestos', 'FK_PagosImpuestos'),
+('ComplementosPagosTraslado', 'FK_PagosTraslado'),
+('ComplementosPagosRetencion', 'FK_PagosRetencion'),
+('ComplementosPagosTotales', 'FK_PagosTotales'),
+('gRecibos', 'FK_Recibos'),
+('gComercioExterior', 'FK_ComercioExterior'),
+('gComercioExteriorMercancia', 'FK_ComercioExteriorMercancia'),
+('gMercanciaDescripcionEspecifica', 'FK_MercanciaDescripcionEspecifica'),
+('AddendaNumOrden', 'FK_AddendaNumOrden'),
+('EstadoDeCuentaCombustible', 'FK_EstadoDeCuentaCombustible'),
+('ACuentaTerceros', 'FK_CuentaTerceros'),
+('TipoRelacionCFDI', 'FK_TipoRelacionCFDI'),
+('UUIDRelacionadoCFDI', 'FK_UUIDRelacionadoCFDI'),
+('eFact_ReceivedCFD', 'FK_ReceivedCFD')
+INSERT INTO MAESTRA VALUES ('gComprobanteENC', 'FK_ComprobanteENC', 'FK_ComprobanteDET'), ('ValesDeDespensa', 'FK_ValesDeDespensa', 'FK_ValesDeDespensaDET')

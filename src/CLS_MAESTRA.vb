@@ -16,19 +16,11 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBOOK.DataLayer
 #Region "Public Methods"
 
         Public Function GetHeaderTableName(book As String) As String
-            Try
-                Return GetTableName("TABLA_ENC", book)
-            Catch ex As Exception
-                Throw New Exception($"GetHeaderTableName: {ex.Message}")
-            End Try
+            Return GetTableName("TABLA_ENC", book)
         End Function
 
         Public Function GetDetailTableName(book As String) As String
-            Try
-                Return GetTableName("TABLA_DET", book)
-            Catch ex As Exception
-                Throw New Exception($"GetDetailTableName: {ex.Message}")
-            End Try
+            Return GetTableName("TABLA_DET", book)
         End Function
 
 #End Region

@@ -114,20 +114,15 @@ Public Class CLS_TdsSession
     ''' <summary>sp_executesql: @stmt, @params, then the named nvarchar parameters.</summary>
     Private Sub Rpc(message As Byte())
         Dim position = 22 + 6
-        Dim values As New List(Of KeyValuePair(Of String, Object))
+        Dim names As New List(Of String), values As New List(Of Object)
         While position < message.Length
-            Dim name = Encoding.Unicode.GetString(message, position + 1, message(position) * 2)
+            names.Add(Encoding.Unicode.GetString(message, position + 1, message(position) * 2))
             position += 1 + message(position) * 2 + 1 + 1 + 2 + Collation.Length
             Dim length As Integer = BitConverter.ToUInt16(message, position)
-            position += 2
-            If length = &HFFFF Then
-                values.Add(New KeyValuePair(Of String, Object)(name, DBNull.Value))
-            Else
-                values.Add(New KeyValuePair(Of String, Object)(name, Encoding.Unicode.GetString(message, position, length)))
-                position += length
-            End If
+            values.Add(If(length = &HFFFF, DBNull.Value, CObj(Encoding.Unicode.GetString(message, position + 2, length))))
+            position += 2 + If(length = &HFFFF, 0, length)
         End While
-        Execute(values(0).Value, values.Skip(2).ToDictionary(Function(p) p.Key, Function(p) p.Value), True)
+        Execute(values(0), Enumerable.Range(2, names.Count - 2).ToDictionary(Function(i) names(i), Function(i) values(i)), True)
     End Sub
 
     Private Sub TransactionRequest(message As Byte())
@@ -295,16 +290,10 @@ Public Class CLS_TdsSession
                     For c = 0 To kinds.Count - 1
                         Dim length As Integer = If(kinds(c) = &HE7, BitConverter.ToUInt16(message, position), message(position))
                         position += If(kinds(c) = &HE7, 2, 1)
-                        Dim value As Object = DBNull.Value
-                        If kinds(c) = &HE7 AndAlso length <> &HFFFF Then
-                            value = Encoding.Unicode.GetString(message, position, length)
-                        ElseIf kinds(c) = &H6D AndAlso length > 0 Then
-                            value = If(length = 4, BitConverter.ToSingle(message, position), BitConverter.ToDouble(message, position))
-                        ElseIf length > 0 AndAlso length <> &HFFFF Then
-                            value = If(length = 1, message(position), If(length = 2, BitConverter.ToInt16(message, position), If(length = 4, BitConverter.ToInt32(message, position), BitConverter.ToInt64(message, position))))
-                        End If
+                        ' Values come in the types of the metadata query: nvarchar, bit, bigint or float.
+                        command.Parameters.AddWithValue("@p" & c, If(length = 0 OrElse length = &HFFFF, DBNull.Value, If(kinds(c) = &HE7, CObj(Encoding.Unicode.GetString(message, position, length)),
+                            If(kinds(c) = &H68, CObj(message(position)), If(kinds(c) = &H26, CObj(BitConverter.ToInt64(message, position)), BitConverter.ToDouble(message, position))))))
                         If length <> &HFFFF Then position += length
-                        command.Parameters.AddWithValue("@p" & c, value)
                     Next
                     count += command.ExecuteNonQuery()
                 End While
