@@ -11,14 +11,15 @@ Public Class CLS_ImportationDALTests
 
 #Region "Jobs"
 
-    ' Document 1 ('AAA-1') with a row in each table of its chain; document 2 ('BBB-1') with five.
+    ' Documents 1 ('AAA-1') and 2 ('BBB-1') with a row each in every table of the chain; the parent
+    ' ids alternate (2, then 1) so that a join on the wrong id removes the wrong row.
     Private Shared ReadOnly Chain As String = "INSERT INTO FK_Maestra (UUID) VALUES ('AAA-1'), ('BBB-1'); INSERT INTO FK_AddendaNumOrden (UUID) VALUES ('AAA-1'), ('BBB-1');
-        INSERT INTO FK_TipoRelacionCFDI (IdOperacion, UUIDMaestra) VALUES (1, 'AAA-1'); INSERT INTO FK_UUIDRelacionadoCFDI (IdOperacion, UUIDMaestra) VALUES (1, 'AAA-1');" &
-        String.Join(";", "ComprobanteENC IDGMAESTRA 2 ComprobanteDET NUM_DOC 2 ImpuestoProducto IDDETALLE 2 Traslados IDCOMPROBANTE 1 Retenciones IDCOMPROBANTE 1
-        PagosPago OPERACIONID 1 PagosDoctoRelacionado OPERACIONID 1 PagosImpuestos OPERACIONID 1 PagosTraslado OPERACIONID 1 PagosRetencion OPERACIONID 1
-        PagosTotales OperacionId 1 Recibos COMPROBANTEID 1 ComercioExterior OPERACIONID 1 ComercioExteriorMercancia OPERACIONID 1 MercanciaDescripcionEspecifica OPERACIONID 1
-        EstadoDeCuentaCombustible UUID 'AAA-1' ValesDeDespensa UUID 'AAA-1' ValesDeDespensaDET NUM_DOC 1 CuentaTerceros MAESTRAID 1".Split().Where(Function(w) w <> "").Chunk(3).
-        Select(Function(t) $"INSERT INTO FK_{t(0)} ({t(1)}) VALUES " & If(t(2) = "2", "(1), (2)", $"({t(2)})")))
+        INSERT INTO FK_EstadoDeCuentaCombustible (UUID) VALUES ('AAA-1'), ('BBB-1'); INSERT INTO FK_ValesDeDespensa (UUID) VALUES ('AAA-1'), ('BBB-1');
+        INSERT INTO FK_TipoRelacionCFDI (IdOperacion, UUIDMaestra) VALUES (2, 'BBB-1'), (1, 'AAA-1'); INSERT INTO FK_UUIDRelacionadoCFDI (IdOperacion, UUIDMaestra) VALUES (2, 'BBB-1'), (1, 'AAA-1');" &
+        String.Join(";", "ComprobanteENC IDGMAESTRA ComprobanteDET NUM_DOC ImpuestoProducto IDDETALLE Traslados IDCOMPROBANTE Retenciones IDCOMPROBANTE PagosPago OPERACIONID
+        PagosDoctoRelacionado OPERACIONID PagosImpuestos OPERACIONID PagosTraslado OPERACIONID PagosRetencion OPERACIONID PagosTotales OperacionId Recibos COMPROBANTEID
+        ComercioExterior OPERACIONID ComercioExteriorMercancia OPERACIONID MercanciaDescripcionEspecifica OPERACIONID ValesDeDespensaDET NUM_DOC CuentaTerceros MAESTRAID".
+        Split().Where(Function(w) w <> "").Chunk(2).Select(Function(t) $"INSERT INTO FK_{t(0)} ({t(1)}) VALUES (2), (1)"))
 
     <Theory, InlineData(True), InlineData(False)>
     Public Sub J1_ReplacesTheDocumentWhoseUUIDBeginsWithAnIncomingOneWithItsChain_RollbackUndoesIt(commit As Boolean)
@@ -32,11 +33,11 @@ Public Class CLS_ImportationDALTests
                           _dal.DeleteExistingUUIDsOnOriginalTables(transaction)
                           _dal.DropTemporalTableExistingUUIDs(transaction)
                       End Sub, commit)
-        ' Only document 2's maestra, comprobante, detail, impuesto producto and addenda stay.
+        ' The keys left add up to document 2's rows alone, or to all 23 tables' 1 + 2 after a rollback.
         Dim tables = SqlHelper.ExecuteDatatable("SELECT TABLA_ENC, TABLA_DET FROM MAESTRA WHERE BOOK <> 'eFact_ReceivedCFD'", _facturak)
-        Dim left = tables.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).OfType(Of String).Sum(Function(table) CInt(Scalar($"SELECT COUNT(*) FROM {table}")))
-        Assert.Equal(If(commit, 5, 28), left)
-        Assert.Equal(If(commit, "BBB-1", "AAA-1"), Scalar("SELECT MIN(UUID) FROM FK_Maestra"))
+        Dim keys = tables.Rows.Cast(Of DataRow).SelectMany(Function(r) r.ItemArray).OfType(Of String).
+            Sum(Function(table) SqlHelper.ExecuteDatatable($"SELECT * FROM {table}", _facturak).Rows.Cast(Of DataRow).Sum(Function(row) CInt(row(0))))
+        Assert.Equal(If(commit, 32, 69), keys)
     End Sub
 
     <Fact>
