@@ -51,7 +51,8 @@ Public Class CLS_TdsSession
                 End Select
                 Send(stream)
             Loop
-        Catch ex As IOException
+        Catch ex As Exception
+            ' The client went away, or sent what the stand-in does not speak: the session ends.
         Finally
             _sqlite?.Dispose()
             _client.Dispose()
