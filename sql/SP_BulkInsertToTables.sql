@@ -1,7 +1,5 @@
--- Moves a staging table into a book's header table (looked up in MAESTRA). @Fields names the
--- columns to copy and @FieldsKey the columns that identify a row: a staged row whose key matches
--- a stored row replaces it when @Overwrite is 1 and is skipped when it is 0. Its one result set is
--- the NUM_DOC of each inserted row. The staging table is dropped.
+-- Moves a staging table's @Fields into a book's header table; a row whose @FieldsKey matches a stored
+-- one replaces it (@Overwrite 1) or is skipped (0). Returns the inserted NUM_DOCs; drops the staging table.
 CREATE PROCEDURE [dbo].[SP_BulkInsertToTables]
     @Iniciales NVARCHAR(20),
     @TemporalTable NVARCHAR(128),

@@ -1,6 +1,4 @@
--- Tables of the Facturak database for an empty database; the archive ("Guardata") database
--- takes the same script. MAESTRA maps each logical book key to its physical tables. One batch,
--- no GO separators: it runs through SqlHelper.ExecuteNonQuery.
+-- For an empty Facturak or archive database, as one batch. MAESTRA maps book keys to tables.
 CREATE TABLE MAESTRA (BOOK NVARCHAR(50) PRIMARY KEY, TABLA_ENC NVARCHAR(128), TABLA_DET NVARCHAR(128))
 CREATE TABLE dbconf_bloq (des_bloq NVARCHAR(50), fol_act INT, estatus NVARCHAR(1))
 CREATE TABLE FK_Maestra (NUM_DOC INT IDENTITY(1,1) PRIMARY KEY, UUID NVARCHAR(50), Cancelado BIT)

@@ -16,11 +16,19 @@ Namespace Global.LORVAVEX.MINETRA.CoreFoundation.eBOOK.DataLayer
 #Region "Public Methods"
 
         Public Function GetHeaderTableName(book As String) As String
-            Return GetTableName("TABLA_ENC", book)
+            Try
+                Return GetTableName("TABLA_ENC", book)
+            Catch ex As Exception
+                Throw New Exception($"GetHeaderTableName: {ex.Message}")
+            End Try
         End Function
 
         Public Function GetDetailTableName(book As String) As String
-            Return GetTableName("TABLA_DET", book)
+            Try
+                Return GetTableName("TABLA_DET", book)
+            Catch ex As Exception
+                Throw New Exception($"GetDetailTableName: {ex.Message}")
+            End Try
         End Function
 
 #End Region

@@ -1,7 +1,4 @@
-''' <summary>
-''' Each job through CLS_ImportationDAL as a caller uses it, against the SQL Server stand-in, each
-''' test on a fresh database made from sql/Schema.sql.
-''' </summary>
+''' <summary>Each job against the SQL Server stand-in, on a fresh database made from sql/Schema.sql.</summary>
 Public Class CLS_ImportationDALTests
 
     Private Shared ReadOnly Port As Integer = SqlServerStandIn.CLS_StandInServer.Start(0, Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString()))

@@ -99,7 +99,6 @@ Public Class CLS_TdsSession
 
     Private Sub Login(message As Byte())
         _database = Encoding.Unicode.GetString(message, BitConverter.ToUInt16(message, 68), BitConverter.ToUInt16(message, 70) * 2)
-        If _database = "" Then _database = "master"
         OpenDatabase()
         _out.Write(New Byte() {&HE3, 8, 0, 7, 5, 9, 4, &HD0, 0, &H34, 0})
         Dim program = Encoding.Unicode.GetBytes("SqlServerStandIn")
@@ -237,7 +236,7 @@ Public Class CLS_TdsSession
 
     Private Sub WriteColumn(name As String, kind As Integer, flags As Integer, length As Integer)
         _out.Write(0) : _out.Write(CUShort(flags)) : _out.Write(CByte(kind))
-        If kind = &HE7 Then _out.Write(CUShort(length * 2)) : _out.Write(Collation) Else _out.Write(CByte(If(kind = &H68, 1, 8)))
+        If kind = &HE7 Then _out.Write(CUShort(length * 2)) : _out.Write(Collation) Else _out.Write(CByte(8))
         _out.Write(CByte(name.Length)) : _out.Write(Encoding.Unicode.GetBytes(name))
     End Sub
 
@@ -257,12 +256,10 @@ Public Class CLS_TdsSession
                 End While
             End Using
         End Using
-        If columns.Count = 0 Then Throw New Exception($"Invalid object name '{table}'.")
         _out.Write(CByte(&H81)) : _out.Write(CUShort(columns.Count))
         For Each column In columns
             Dim type As String = column(1)
-            Dim kind = If(type.Contains("CHAR") OrElse type.Contains("TEXT"), &HE7, If(type.Contains("BIT"), &H68,
-                       If(type.Contains("INT") OrElse Regex.IsMatch(type, ",\s*0\s*\)"), &H26, &H6D)))
+            Dim kind = If(type.Contains("CHAR") OrElse type.Contains("TEXT"), &HE7, If(type.Contains("INT") OrElse Regex.IsMatch(type, ",\s*0\s*\)"), &H26, &H6D))
             Dim size = Regex.Match(type, "\((\d+)\)")
             WriteColumn(column(0), kind, If(column(2) > 0 AndAlso type = "INTEGER", &H10, 1), If(size.Success, CInt(size.Groups(1).Value), 4000))
         Next
@@ -291,9 +288,9 @@ Public Class CLS_TdsSession
                     For c = 0 To kinds.Count - 1
                         Dim length As Integer = If(kinds(c) = &HE7, BitConverter.ToUInt16(message, position), message(position))
                         position += If(kinds(c) = &HE7, 2, 1)
-                        ' Values come in the types of the metadata query: nvarchar, bit, bigint or float.
+                        ' Values come in the types of the metadata query: nvarchar, bigint or float.
                         command.Parameters.AddWithValue("@p" & c, If(length = 0 OrElse length = &HFFFF, DBNull.Value, If(kinds(c) = &HE7, CObj(Encoding.Unicode.GetString(message, position, length)),
-                            If(kinds(c) = &H68, CObj(message(position)), If(kinds(c) = &H26, CObj(BitConverter.ToInt64(message, position)), BitConverter.ToDouble(message, position))))))
+                            If(kinds(c) = &H26, CObj(BitConverter.ToInt64(message, position)), BitConverter.ToDouble(message, position)))))
                         If length <> &HFFFF Then position += length
                     Next
                     count += command.ExecuteNonQuery()
@@ -312,7 +309,7 @@ Public Class CLS_TdsSession
     ''' <summary>An ERROR token with SQLite's message, then a DONE with the error bit.</summary>
     Private Sub WriteError(text As String, Optional doneToken As Byte = &HFD)
         Dim server = "SqlServerStandIn"
-        _out.Write(CByte(&HAA)) : _out.Write(CUShort(4 + 1 + 1 + 2 + text.Length * 2 + 1 + server.Length * 2 + 1 + 4))
+        _out.Write(CByte(&HAA)) : _out.Write(CUShort(14 + 2 * (text.Length + server.Length)))
         _out.Write(50000) : _out.Write(CByte(1)) : _out.Write(CByte(16))
         _out.Write(CUShort(text.Length)) : _out.Write(Encoding.Unicode.GetBytes(text))
         _out.Write(CByte(server.Length)) : _out.Write(Encoding.Unicode.GetBytes(server))
@@ -320,9 +317,9 @@ Public Class CLS_TdsSession
         WriteDone(doneToken, 2, 0, 0)
     End Sub
 
-    ''' <summary>[dbo].[#X] or #X becomes #X.</summary>
+    ''' <summary>[#X] or #X becomes #X.</summary>
     Private Shared Function TableName(name As String) As String
-        Return name.Split("."c).Last().Trim("["c, "]"c)
+        Return name.Trim("["c, "]"c)
     End Function
 
 #End Region
