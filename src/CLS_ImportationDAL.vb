@@ -412,7 +412,7 @@ Public Class CLS_ImportationDAL
             Dim eFact_ReceivedCFDTable = cAdo.GetHeaderTableName("eFact_ReceivedCFD")
             Const uuidFieldName As String = "UUID"
             Const cancelledFieldName As String = "IsCancelledSAT"
-            Dim query = $"SELECT {uuidFieldName} FROM {eFact_ReceivedCFDTable} WHERE({"num_doc"} >0) AND {cancelledFieldName} = 1 AND {"num_doc"} IN ({ids})"
+            Dim query = $"SELECT {uuidFieldName} FROM {eFact_ReceivedCFDTable} WHERE(num_doc >0) AND {cancelledFieldName} = 1 AND num_doc IN ({ids})"
             Dim dtResult = SqlHelper.ExecuteDatatable(query, _connectionString)
 
             If dtResult IsNot Nothing AndAlso dtResult.Rows.Count > 0 Then
@@ -441,7 +441,7 @@ Public Class CLS_ImportationDAL
             Dim query As New StringBuilder
 
             query.AppendLine($"UPDATE {gMaestraTable} SET {updateField} = 1")
-            query.AppendLine($"WHERE ({"Num_Doc"} > 0) AND {"UUID"} IN ('{UUIDs}')")
+            query.AppendLine($"WHERE (Num_Doc > 0) AND UUID IN ('{UUIDs}')")
 
 
             Dim result = SqlHelper.ExecuteNonQuery(query.ToString(), GuardataConnectionString)
@@ -464,8 +464,8 @@ Public Class CLS_ImportationDAL
             Dim cAdo As New CLS_MAESTRA With {.ConnectionString = _connectionString}
             Dim eFact_ReceivedCFDTable = cAdo.GetHeaderTableName("eFact_ReceivedCFD")
 
-            query.AppendLine($"UPDATE {eFact_ReceivedCFDTable} SET {"IsCancelledInGuardata"} = 1 ")
-            query.AppendLine($"WHERE ({"num_doc"} > 0) AND  {"UUID"} IN ('{UUIDs}')")
+            query.AppendLine($"UPDATE {eFact_ReceivedCFDTable} SET IsCancelledInGuardata = 1 ")
+            query.AppendLine($"WHERE (num_doc > 0) AND  UUID IN ('{UUIDs}')")
 
             SqlHelper.ExecuteNonQuery(query.ToString(), _connectionString)
         Catch ex As Exception
