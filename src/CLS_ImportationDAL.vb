@@ -250,7 +250,7 @@ Public Class CLS_ImportationDAL
 
         Try
             'Insert 
-            Using bulkCopy As Object = New SqlBulkCopy(sqlTransaction.Connection, SqlBulkCopyOptions.Default, sqlTransaction)
+            Using bulkCopy As New SqlBulkCopy(sqlTransaction.Connection, SqlBulkCopyOptions.Default, sqlTransaction)
                 bulkCopy.DestinationTableName = importationSettings.BookDestinoInterno
 
                 ' When Detalle is Nothing no mappings are added, and SqlBulkCopy then matches
@@ -269,8 +269,6 @@ Public Class CLS_ImportationDAL
     End Sub
 
     Public Function GetFolioOnly(ByVal BookName As String, ByVal transaction As SqlTransaction) As Int32
-        Dim Folio As Integer = 0
-
         Try
             ' The inner BEGIN/COMMIT TRAN nests inside the caller's transaction. COMMIT there
             ' only lowers @@TRANCOUNT, so the outer transaction still decides whether the work
@@ -280,17 +278,12 @@ Public Class CLS_ImportationDAL
                    select @fol 
                    commit tran"
 
-            Dim num As Object
-
-            num = SqlHelper.ExecuteScalar(strCommand, transaction.Connection, transaction)
+            Dim num = SqlHelper.ExecuteScalar(strCommand, transaction.Connection, transaction)
             If Not (IsNothing(num)) AndAlso Not (IsDBNull(num)) Then
-                Folio = CType(num, Integer)
-                Return Folio
-            Else
-                Folio = 0
+                Return CType(num, Integer)
             End If
 
-            Return Folio
+            Return 0
 
         Catch ex As Exception
             Throw New Exception($"GetFolioOnly: {ex.Message}")
@@ -309,7 +302,7 @@ Public Class CLS_ImportationDAL
             If obj Is Nothing OrElse IsDBNull(obj) Then
                 Return 1
             End If
-            Return CInt(Convert.ToInt32(obj) + 1)
+            Return Convert.ToInt32(obj) + 1
 
         Catch ex As Exception
             Throw New Exception($"GetNextId: {ex.Message}")
@@ -319,7 +312,7 @@ Public Class CLS_ImportationDAL
     Public Sub InsertExistingUUIDsToTemporalTable(dtUUIDsExistentes As DataTable, transacConnection As SqlClient.SqlTransaction)
         Try
             'Insert UUIDs
-            Using objBulk As Object = New SqlBulkCopy(transacConnection.Connection, SqlBulkCopyOptions.Default, transacConnection)
+            Using objBulk As New SqlBulkCopy(transacConnection.Connection, SqlBulkCopyOptions.Default, transacConnection)
                 ' No column mappings are set, so the DataTable's first column goes to NUM_DOC
                 ' and the second to UUID.
                 objBulk.DestinationTableName = "#UUIDExistentes"
@@ -356,10 +349,7 @@ Public Class CLS_ImportationDAL
             Dim strCommand As String = "begin tran declare @fol as int SELECT TOP 1 @fol = fol_act FROM dbconf_bloq where des_bloq = '" & EscapeSqlLiteral(BookName) & "' and estatus = 'A' 
                    update dbconf_bloq set fol_act = (fol_act + " & numdoc.ToString() & ") where des_bloq = '" & EscapeSqlLiteral(BookName) & "' and estatus = 'A' select @fol commit tran"
 
-            Dim num As Object
-
-            num = SqlHelper.ExecuteScalar(strCommand, transaction.Connection, transaction)
-            Return CType(num, Integer)
+            Return CType(SqlHelper.ExecuteScalar(strCommand, transaction.Connection, transaction), Integer)
 
         Catch ex As Exception
             Throw New Exception($"UpdateFolioNumber: {ex.Message}")
@@ -391,9 +381,7 @@ Public Class CLS_ImportationDAL
             ' Overwrite is written without quotes, so its text must already be a valid T-SQL
             ' value such as 0 or 1. The procedure's result set is returned as the folio table.
             Dim query = $"EXEC [dbo].[SP_BulkInsertToTables] '{EscapeSqlLiteral([GLOBAL].gUsuario.Iniciales)}', '{EscapeSqlLiteral(temporalTableName)}', '{EscapeSqlLiteral(configurationRow("Book").ToString())}', '{EscapeSqlLiteral(configurationRow("Fields").ToString())}', '{EscapeSqlLiteral(configurationRow("FieldsKey").ToString())}', {configurationRow("Overwrite")}"
-            Dim dtFolios = SqlHelper.ExecuteDatatable(query, connection)
-            'SP_BulkInsertToTables
-            Return dtFolios
+            Return SqlHelper.ExecuteDatatable(query, connection)
         Catch ex As Exception
             Throw New Exception($"ExecuteStoreProcedureBulkInsertToTables: {ex.Message}")
         End Try
@@ -444,8 +432,7 @@ Public Class CLS_ImportationDAL
             query.AppendLine($"WHERE (Num_Doc > 0) AND UUID IN ('{UUIDs}')")
 
 
-            Dim result = SqlHelper.ExecuteNonQuery(query.ToString(), GuardataConnectionString)
-            Return result
+            Return SqlHelper.ExecuteNonQuery(query.ToString(), GuardataConnectionString)
         Catch ex As Exception
             Throw New Exception($"UpdateGuardataCancellationStatus: {ex.Message}")
         End Try
