@@ -38,17 +38,17 @@ Public Class CLS_ImportationDAL
     ''' DeleteExistingUUIDsOnOriginalTables, then DropTemporalTableExistingUUIDs must all run on
     ''' that same connection, in that order.
     ''' </summary>
-    Public Sub CreateTemporalTableExistingUUIDs(ByRef transacConnection As SqlClient.SqlTransaction)
+    Public Sub CreateTemporalTableExistingUUIDs(ByRef transaction As SqlClient.SqlTransaction)
         Try
             'Create temporal sql table
             Dim query = "CREATE TABLE #UUIDExistentes(NUM_DOC numeric (9, 0), UUID NVARCHAR(50))"
-            SqlHelper.ExecuteDatatable(query, transacConnection)
+            SqlHelper.ExecuteDatatable(query, transaction)
         Catch ex As Exception
             Throw New Exception($"CreateTemporalTableExistingUUIDs: {ex.Message}")
         End Try
     End Sub
 
-    Public Sub DeleteExistingUUIDsOnOriginalTables(ByRef transacConnection As SqlClient.SqlTransaction)
+    Public Sub DeleteExistingUUIDsOnOriginalTables(ByRef transaction As SqlClient.SqlTransaction)
         Try
             ' Physical table names are resolved at run time from these logical keys.
             ' GetDetailTableName with the same key returns the matching detail table.
@@ -240,7 +240,7 @@ Public Class CLS_ImportationDAL
 
             ' The whole script runs as one batch inside the caller's transaction, so a
             ' rollback by the caller undoes every delete.
-            SqlHelper.ExecuteDatatable(query.ToString(), transacConnection)
+            SqlHelper.ExecuteDatatable(query.ToString(), transaction)
         Catch ex As Exception
             Throw New Exception($"DeleteExistingUUIDsOnOriginalTables: {ex.Message}")
         End Try
@@ -290,7 +290,7 @@ Public Class CLS_ImportationDAL
         End Try
     End Function
 
-    Public Function GetNextBookId(ByVal BookName As String, transacConnection As SqlClient.SqlTransaction) As Int32
+    Public Function GetNextBookId(ByVal BookName As String, transaction As SqlClient.SqlTransaction) As Int32
         Try
 
             ' IDENT_CURRENT gives the last identity value issued for the table in any session,
@@ -298,7 +298,7 @@ Public Class CLS_ImportationDAL
             ' reserved. A NULL result, such as for an unknown table name, gives 1.
             Dim strCommand As String = $"SELECT IDENT_CURRENT ('{EscapeSqlLiteral(BookName)}') AS Current_Identity;"
 
-            Dim obj = SqlHelper.ExecuteScalar(strCommand, transacConnection.Connection, transacConnection)
+            Dim obj = SqlHelper.ExecuteScalar(strCommand, transaction.Connection, transaction)
             If obj Is Nothing OrElse IsDBNull(obj) Then
                 Return 1
             End If
@@ -309,10 +309,10 @@ Public Class CLS_ImportationDAL
         End Try
     End Function
 
-    Public Sub InsertExistingUUIDsToTemporalTable(dtUUIDsExistentes As DataTable, transacConnection As SqlClient.SqlTransaction)
+    Public Sub InsertExistingUUIDsToTemporalTable(dtUUIDsExistentes As DataTable, transaction As SqlClient.SqlTransaction)
         Try
             'Insert UUIDs
-            Using objBulk As New SqlBulkCopy(transacConnection.Connection, SqlBulkCopyOptions.Default, transacConnection)
+            Using objBulk As New SqlBulkCopy(transaction.Connection, SqlBulkCopyOptions.Default, transaction)
                 ' No column mappings are set, so the DataTable's first column goes to NUM_DOC
                 ' and the second to UUID.
                 objBulk.DestinationTableName = "#UUIDExistentes"
@@ -324,7 +324,7 @@ Public Class CLS_ImportationDAL
         End Try
     End Sub
 
-    Public Sub UpdateIdDetail(comprobanteDetTableName As String, headerTableName As String, transacConnection As SqlClient.SqlTransaction)
+    Public Sub UpdateIdDetail(comprobanteDetTableName As String, headerTableName As String, transaction As SqlClient.SqlTransaction)
         Try
             Dim query As New StringBuilder
 
@@ -334,7 +334,7 @@ Public Class CLS_ImportationDAL
             query.AppendLine($"UPDATE P SET P.IDDETALLE = C.IDDET FROM {headerTableName} P")
             query.AppendLine($"INNER JOIN {comprobanteDetTableName} C ON P.CLAVEGUIDDET =  C.CLAVEGUIDDET")
             query.AppendLine($"WHERE P.IDDETALLE = 0;")
-            SqlHelper.ExecuteDatatable(query.ToString, transacConnection)
+            SqlHelper.ExecuteDatatable(query.ToString, transaction)
 
         Catch ex As Exception
             Throw New Exception($"UpdateIdDetail: {ex.Message}")
@@ -356,11 +356,11 @@ Public Class CLS_ImportationDAL
         End Try
     End Function
 
-    Public Sub DropTemporalTableExistingUUIDs(ByRef transacConnection As SqlClient.SqlTransaction)
+    Public Sub DropTemporalTableExistingUUIDs(ByRef transaction As SqlClient.SqlTransaction)
         Try
             'Drop temporal sql table
             Dim query = "DROP TABLE #UUIDExistentes"
-            SqlHelper.ExecuteDatatable(query, transacConnection)
+            SqlHelper.ExecuteDatatable(query, transaction)
         Catch ex As Exception
             Throw New Exception($"DropTemporalTableExistingUUIDs: {ex.Message}")
         End Try
