@@ -396,8 +396,8 @@ Public Class CLS_ImportationDAL
         Try
             Dim result = New List(Of String)()
             Dim ids = String.Join(",", IdList)
-            Dim cAdo As New CLS_MAESTRA With {.ConnectionString = _connectionString}
-            Dim eFact_ReceivedCFDTable = cAdo.GetHeaderTableName("eFact_ReceivedCFD")
+            Dim maestraDAL As New CLS_MAESTRA With {.ConnectionString = _connectionString}
+            Dim eFact_ReceivedCFDTable = maestraDAL.GetHeaderTableName("eFact_ReceivedCFD")
             Const uuidFieldName As String = "UUID"
             Const cancelledFieldName As String = "IsCancelledSAT"
             Dim query = $"SELECT {uuidFieldName} FROM {eFact_ReceivedCFDTable} WHERE(num_doc >0) AND {cancelledFieldName} = 1 AND num_doc IN ({ids})"
@@ -423,8 +423,8 @@ Public Class CLS_ImportationDAL
     Public Function UpdateGuardataCancellationStatus(UUIDList As List(Of String), GuardataConnectionString As String) As Integer
         Try
             Dim UUIDs = String.Join("','", UUIDList.Select(AddressOf EscapeSqlLiteral))
-            Dim cAdo As New CLS_MAESTRA With {.ConnectionString = GuardataConnectionString}
-            Dim gMaestraTable = cAdo.GetHeaderTableName("gMaestra")
+            Dim maestraDAL As New CLS_MAESTRA With {.ConnectionString = GuardataConnectionString}
+            Dim gMaestraTable = maestraDAL.GetHeaderTableName("gMaestra")
             Const updateField = "Cancelado"
             Dim query As New StringBuilder
 
@@ -448,8 +448,8 @@ Public Class CLS_ImportationDAL
             Dim UUIDs = String.Join("','", UUIDList.Select(AddressOf EscapeSqlLiteral))
             Dim query As New StringBuilder
 
-            Dim cAdo As New CLS_MAESTRA With {.ConnectionString = _connectionString}
-            Dim eFact_ReceivedCFDTable = cAdo.GetHeaderTableName("eFact_ReceivedCFD")
+            Dim maestraDAL As New CLS_MAESTRA With {.ConnectionString = _connectionString}
+            Dim eFact_ReceivedCFDTable = maestraDAL.GetHeaderTableName("eFact_ReceivedCFD")
 
             query.AppendLine($"UPDATE {eFact_ReceivedCFDTable} SET IsCancelledInGuardata = 1 ")
             query.AppendLine($"WHERE (num_doc > 0) AND  UUID IN ('{UUIDs}')")
