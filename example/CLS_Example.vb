@@ -18,9 +18,9 @@ Public Class CLS_Example
         Using connection As New SqlConnection(facturak)
             connection.Open()
             Dim transaction = connection.BeginTransaction()
-            Console.WriteLine($"J3 folio: {dal.GetFolioOnly("gMaestra", transaction)}")
-            Console.WriteLine($"J4 reserved 3 folios from: {dal.UpdateFolioNumber("gMaestra", 3, transaction)}")
-            Console.WriteLine($"J5 next id of FK_Maestra: {dal.GetNextBookId("FK_Maestra", transaction)}")
+            Console.WriteLine($"Folio: {dal.GetFolioOnly("gMaestra", transaction)}")
+            Console.WriteLine($"Reserved 3 folios from: {dal.UpdateFolioNumber("gMaestra", 3, transaction)}")
+            Console.WriteLine($"Next id of FK_Maestra: {dal.GetNextBookId("FK_Maestra", transaction)}")
 
             Dim details As New DataTable
             details.Columns.Add("NUM_DOC", GetType(Integer)) : details.Columns.Add("CLAVEGUIDDET")
@@ -28,11 +28,11 @@ Public Class CLS_Example
             dal.BulkInsertTable(details, New CLS_FieldsImport_Info With {.BookDestinoInterno = "FK_ComprobanteDET", .Detalle = New List(Of CLS_FieldsImportDetail_Info) From {
                 New CLS_FieldsImportDetail_Info With {.CampoOrigen = "NUM_DOC", .CampoDestino = "NUM_DOC"},
                 New CLS_FieldsImportDetail_Info With {.CampoOrigen = "CLAVEGUIDDET", .CampoDestino = "CLAVEGUIDDET"}}}, transaction)
-            Console.WriteLine($"J2 rows in FK_ComprobanteDET: {SqlHelper.ExecuteScalar("SELECT COUNT(*) FROM FK_ComprobanteDET", connection, transaction)}")
+            Console.WriteLine($"Rows in FK_ComprobanteDET: {SqlHelper.ExecuteScalar("SELECT COUNT(*) FROM FK_ComprobanteDET", connection, transaction)}")
 
             SqlHelper.ExecuteDatatable("INSERT INTO FK_ComprobanteENC (IDGMAESTRA) VALUES (1); INSERT INTO FK_ImpuestoProducto (IDDETALLE, CLAVEGUIDDET) VALUES (0, 'G-2')", transaction)
             dal.UpdateIdDetail("FK_ComprobanteDET", "FK_ImpuestoProducto", transaction)
-            Console.WriteLine($"J6 tax row linked to detail: {SqlHelper.ExecuteScalar("SELECT IDDETALLE FROM FK_ImpuestoProducto", connection, transaction)}")
+            Console.WriteLine($"Tax row linked to detail: {SqlHelper.ExecuteScalar("SELECT IDDETALLE FROM FK_ImpuestoProducto", connection, transaction)}")
 
             Dim incoming As New DataTable
             incoming.Columns.Add("NUM_DOC", GetType(Integer)) : incoming.Columns.Add("UUID")
@@ -41,25 +41,25 @@ Public Class CLS_Example
             dal.InsertExistingUUIDsToTemporalTable(incoming, transaction)
             dal.DeleteExistingUUIDsOnOriginalTables(transaction)
             dal.DropTemporalTableExistingUUIDs(transaction)
-            Console.WriteLine($"J1 replaced 'AAA': UUIDs left {String.Join(", ", SqlHelper.ExecuteDatatable("SELECT UUID FROM FK_Maestra", transaction).Rows.Cast(Of DataRow).Select(Function(r) r(0)))}, details left {SqlHelper.ExecuteScalar("SELECT COUNT(*) FROM FK_ComprobanteDET", connection, transaction)}")
+            Console.WriteLine($"Replaced 'AAA': UUIDs left {String.Join(", ", SqlHelper.ExecuteDatatable("SELECT UUID FROM FK_Maestra", transaction).Rows.Cast(Of DataRow).Select(Function(r) r(0)))}, details left {SqlHelper.ExecuteScalar("SELECT COUNT(*) FROM FK_ComprobanteDET", connection, transaction)}")
             transaction.Commit()
 
             dal.CreateTemporalTable(New List(Of String) From {"UUID NVARCHAR(50)"}, "TMP_Import", connection)
-            Console.WriteLine("J7 staging table TMP_Import created")
+            Console.WriteLine("Staging table TMP_Import created")
             Dim configuration As New DataTable
             configuration.Columns.AddRange({New DataColumn("Book"), New DataColumn("Fields"), New DataColumn("FieldsKey"), New DataColumn("Overwrite")})
             Try
-                Console.WriteLine($"J8 folios: {dal.ExecuteStoreProcedureBulkInsertToTables("TMP_Import", configuration.Rows.Add("gMaestra", "UUID", "UUID", "1"), connection).Rows.Count}")
+                Console.WriteLine($"Folios: {dal.ExecuteStoreProcedureBulkInsertToTables("TMP_Import", configuration.Rows.Add("gMaestra", "UUID", "UUID", "1"), connection).Rows.Count}")
             Catch ex As Exception
-                Console.WriteLine($"J8 {ex.Message}")
+                Console.WriteLine(ex.Message)
             End Try
         End Using
 
         Dim cancelled = dal.GetCancelatedUUIDsReceivedCFDByIds(New List(Of Integer) From {1, 2})
-        Console.WriteLine($"J9 cancelled by SAT: {String.Join(", ", cancelled)}")
-        Console.WriteLine($"J10 archive rows marked: {dal.UpdateGuardataCancellationStatus(cancelled, guardata)}")
+        Console.WriteLine($"Cancelled by SAT: {String.Join(", ", cancelled)}")
+        Console.WriteLine($"Archive rows marked: {dal.UpdateGuardataCancellationStatus(cancelled, guardata)}")
         dal.UpdateFieldGDCancellationInReceivedCFD(cancelled)
-        Console.WriteLine($"J11 received CFDs flagged: {SqlHelper.ExecuteDatatable("SELECT UUID FROM FK_ReceivedCFD WHERE IsCancelledInGuardata = 1", facturak).Rows.Count}")
+        Console.WriteLine($"Received CFDs flagged: {SqlHelper.ExecuteDatatable("SELECT UUID FROM FK_ReceivedCFD WHERE IsCancelledInGuardata = 1", facturak).Rows.Count}")
     End Sub
 
 End Class

@@ -19,7 +19,7 @@ Public Class CLS_ImportationDALTests
         Split().Where(Function(w) w <> "").Chunk(2).Select(Function(t) $"INSERT INTO FK_{t(0)} ({t(1)}) VALUES (2), (1)"))
 
     <Theory, InlineData(True), InlineData(False)>
-    Public Sub J1_ReplacesTheDocumentWhoseUUIDBeginsWithAnIncomingOneWithItsChain_RollbackUndoesIt(commit As Boolean)
+    Public Sub ReplacesTheDocumentWhoseUUIDBeginsWithAnIncomingOneWithItsChain_RollbackUndoesIt(commit As Boolean)
         SqlHelper.ExecuteNonQuery(Chain, _facturak)
         Dim incoming As New DataTable
         incoming.Columns.Add("NUM_DOC", GetType(Integer)) : incoming.Columns.Add("UUID")
@@ -38,7 +38,7 @@ Public Class CLS_ImportationDALTests
     End Sub
 
     <Fact>
-    Public Sub J2_BulkLoadsByMappingOrByPosition()
+    Public Sub BulkLoadsByMappingOrByPosition()
         Dim mapped As New DataTable, byPosition As New DataTable
         mapped.Columns.AddRange({New DataColumn("GUID"), New DataColumn("DOC", GetType(Integer))})
         mapped.Rows.Add("G-1", 7)
@@ -55,7 +55,7 @@ Public Class CLS_ImportationDALTests
     End Sub
 
     <Fact>
-    Public Sub J3_J4_J5_NumbersFromTheActiveFolioAndTheLastIdentity_UnknownBookOrTableGivesZeroOneOrTheLabelledException()
+    Public Sub NumbersFromTheActiveFolioAndTheLastIdentity_UnknownBookOrTableGivesZeroOneOrTheLabelledException()
         SqlHelper.ExecuteNonQuery("INSERT INTO dbconf_bloq VALUES ('gMaestra', 900, 'I'), ('gMaestra', 100, 'A'); INSERT INTO FK_Maestra (UUID) VALUES ('A'), ('B')", _facturak)
         InTransaction(Sub(transaction)
                           Assert.Equal(3, _dal.GetNextBookId("FK_Maestra", transaction))
@@ -70,14 +70,14 @@ Public Class CLS_ImportationDALTests
     End Sub
 
     <Fact>
-    Public Sub J6_LinksOnlyTaxRowsStillAtZero()
+    Public Sub LinksOnlyTaxRowsStillAtZero()
         SqlHelper.ExecuteNonQuery("INSERT INTO FK_ComprobanteDET (NUM_DOC, CLAVEGUIDDET) VALUES (1, 'X'), (1, 'G'); INSERT INTO FK_ImpuestoProducto (IDDETALLE, CLAVEGUIDDET) VALUES (0, 'G'), (7, 'G')", _facturak)
         InTransaction(Sub(transaction) _dal.UpdateIdDetail("FK_ComprobanteDET", "FK_ImpuestoProducto", transaction), True)
         Assert.Equal("2,7", Scalar("SELECT GROUP_CONCAT(IDDETALLE) FROM (SELECT IDDETALLE FROM FK_ImpuestoProducto ORDER BY NUM_DOC)"))
     End Sub
 
     <Fact>
-    Public Sub J7_J8_CreatesTheStagingTableAndHandsItToTheProcedure()
+    Public Sub CreatesTheStagingTableAndHandsItToTheProcedure()
         [GLOBAL].gUsuario.Iniciales = "ADM"
         Dim configuration As New DataTable
         configuration.Columns.AddRange({New DataColumn("Book"), New DataColumn("Fields"), New DataColumn("FieldsKey"), New DataColumn("Overwrite")})
@@ -93,7 +93,7 @@ Public Class CLS_ImportationDALTests
     End Sub
 
     <Fact>
-    Public Sub J9_J10_J11_FindsCancelledUUIDsAmongTheIdsAndMarksThemInTheArchiveAndLocally()
+    Public Sub FindsCancelledUUIDsAmongTheIdsAndMarksThemInTheArchiveAndLocally()
         Dim guardata = NewDatabase()
         SqlHelper.ExecuteNonQuery("INSERT INTO FK_ReceivedCFD (UUID, IsCancelledSAT) VALUES ('A', 1), ('B''C', 1), ('D', 0), ('E', 1)", _facturak)
         SqlHelper.ExecuteNonQuery("INSERT INTO FK_Maestra (UUID) VALUES ('A'), ('B''C'), ('D'), ('E')", guardata)
